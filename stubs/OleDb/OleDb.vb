@@ -14,9 +14,14 @@ Namespace Global.System.Data.OleDb
     Public Class OleDbConnectionStringBuilder
         Inherits DbConnectionStringBuilder
 
+        ' The keyword's value, "" when it is not set.
+        Friend Function Value(ByVal strKey As String) As String
+            Return If(ContainsKey(strKey), CStr(Me(strKey)), "")
+        End Function
+
         Public Property DataSource As String
             Get
-                Return If(ContainsKey("Data Source"), CStr(Me("Data Source")), "")
+                Return Value("Data Source")
             End Get
             Set(ByVal value As String)
                 Me("Data Source") = value
@@ -25,7 +30,7 @@ Namespace Global.System.Data.OleDb
 
         Public Property Provider As String
             Get
-                Return If(ContainsKey("Provider"), CStr(Me("Provider")), "")
+                Return Value("Provider")
             End Get
             Set(ByVal value As String)
                 Me("Provider") = value
@@ -48,7 +53,7 @@ Namespace Global.System.Data.OleDb
         End Sub
 
         Public Sub Open()
-            Dim strProps As String = If(objCNStr.ContainsKey("Extended Properties"), CStr(objCNStr("Extended Properties")), "")
+            Dim strProps As String = objCNStr.Value("Extended Properties")
             Dim blnHdr As Boolean = Not Regex.IsMatch(strProps, "HDR\s*=\s*NO", RegexOptions.IgnoreCase)
             db = New SqliteConnection("Data Source=:memory:")
             db.Open()

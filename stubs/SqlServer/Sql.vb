@@ -42,11 +42,12 @@ Partial Class Session
         Dim lngStart As Long = outBuf.Position
         Dim lngRows As Long = 0
         Dim m As Match = Regex.Match(strSql, "SET FMTONLY ON\s+select \* from (.+?)\s+SET FMTONLY OFF", RegexOptions.IgnoreCase)
+        Dim mBulk As Match = Regex.Match(strSql, "^\s*insert\s+bulk\s+(\S+)", RegexOptions.IgnoreCase)
         Try
             If m.Success Then
                 SendTableMeta(Unbracket(m.Groups(1).Value))
-            ElseIf Regex.IsMatch(strSql, "^\s*insert\s+bulk\s", RegexOptions.IgnoreCase) Then
-                strBulkTable = Unbracket(Regex.Match(strSql, "^\s*insert\s+bulk\s+(\S+)", RegexOptions.IgnoreCase).Groups(1).Value)
+            ElseIf mBulk.Success Then
+                strBulkTable = Unbracket(mBulk.Groups(1).Value)
             Else
                 Using tran As SqliteTransaction = db.BeginTransaction(), cmd As New SqliteCommand(Rewrite(strSql), db, tran)
                     For Each kv As KeyValuePair(Of String, Object) In params
