@@ -210,23 +210,23 @@ Partial Class FrmUpdatePayName
         ' "And 1=2" returns no rows, only the column names. With no where text the clause becomes
         ' " Where 1=1  And 1=2 ".
         strSelectTxt = GetSelectTxt(strTargetTableName, parSelectTxt, "" & parWhereTxt & " And 1=2 ", parOrderTxt)
-        '------------先取得資料欄位名稱------------
-        Mysheet = MyDBTools.DBOLETool.GetDBTable(strSelectTxt, Nothing, ExcelCn)
-
-        '------------取得欄位資料最大長度------------
-        strExecSql = GetFieldDataMaxLen(Mysheet, strTargetTableName, parSelectTxt, parWhereTxt, parOrderTxt)
-        ' The aggregate query returns exactly one row holding each column's longest value, which
-        ' CreateExcelDataTmepTable reads as Rows(0).
-        Mysheet = MyDBTools.DBOLETool.GetDBTable(strExecSql, Nothing, ExcelCn)
-        '------------取得欄位資料最大長度End------------
-
-        strTempTable = CreateExcelDataTmepTable(Mysheet, parInitTempTableName)
-        strSelectTxt = GetSelectTxt(strTargetTableName, parSelectTxt, parWhereTxt, parOrderTxt)
-        dbe = MyFileEngineFun.FileCnFun.GetFileDataReader(strSelectTxt, ExcelCn)
-        If objSqlCn Is Nothing Then objSqlCn = MyDBTools.DBSQLTool.NewCn()
-
-        objSqlCn.Open()
         Try
+            '------------先取得資料欄位名稱------------
+            Mysheet = MyDBTools.DBOLETool.GetDBTable(strSelectTxt, Nothing, ExcelCn)
+
+            '------------取得欄位資料最大長度------------
+            strExecSql = GetFieldDataMaxLen(Mysheet, strTargetTableName, parSelectTxt, parWhereTxt, parOrderTxt)
+            ' The aggregate query returns exactly one row holding each column's longest value, which
+            ' CreateExcelDataTmepTable reads as Rows(0).
+            Mysheet = MyDBTools.DBOLETool.GetDBTable(strExecSql, Nothing, ExcelCn)
+            '------------取得欄位資料最大長度End------------
+
+            strTempTable = CreateExcelDataTmepTable(Mysheet, parInitTempTableName)
+            strSelectTxt = GetSelectTxt(strTargetTableName, parSelectTxt, parWhereTxt, parOrderTxt)
+            dbe = MyFileEngineFun.FileCnFun.GetFileDataReader(strSelectTxt, ExcelCn)
+            If objSqlCn Is Nothing Then objSqlCn = MyDBTools.DBSQLTool.NewCn()
+
+            objSqlCn.Open()
             Dim sbc = New SqlClient.SqlBulkCopy(objSqlCn)
             sbc.DestinationTableName = strTempTable
             ' Source and destination names are equal. DataNo and ImportFlag have no mapping, so
@@ -242,10 +242,10 @@ Partial Class FrmUpdatePayName
             Throw ex
         Finally
             ' Runs on success and on error, so the reader and both connections are always
-            ' released.
-            dbe.Close()
+            ' released; an early error leaves the reader or the SQL connection unset.
+            If dbe IsNot Nothing Then dbe.Close()
             ExcelCn.Dispose()
-            objSqlCn.Dispose()
+            If objSqlCn IsNot Nothing Then objSqlCn.Dispose()
 
         End Try
 
@@ -520,7 +520,11 @@ Partial Class FrmUpdatePayName
 
         objExcelFileCn = New OleDbConnection(objCNStr.ConnectionString)
         objExcelFileCn.Open()
-        dt = MyFileEngineFun.FileBaseFun.GeAllTableName(objExcelFileCn, parFullFileName, MyFileEngineFun.FileBaseFun.GetEnumFileExtensionType(parFullFileName))
+        Try
+            dt = MyFileEngineFun.FileBaseFun.GeAllTableName(objExcelFileCn, parFullFileName, MyFileEngineFun.FileBaseFun.GetEnumFileExtensionType(parFullFileName))
+        Finally
+            objExcelFileCn.Dispose()
+        End Try
         ' Returns a copy of the table through its default view.
         dt = dt.DefaultView.ToTable
         Return dt
@@ -550,7 +554,11 @@ Partial Class FrmUpdatePayName
         cnField.Add("Extended Properties", "Excel 12.0; HDR=YES; IMEX=1")
         cnDALRIVIK = New OleDbConnection(cnField.ConnectionString)
         cnDALRIVIK.Open()
-        dt = MyDBTools.DBOLETool.GetDBTable(sqlRawData, Nothing, cnDALRIVIK)
+        Try
+            dt = MyDBTools.DBOLETool.GetDBTable(sqlRawData, Nothing, cnDALRIVIK)
+        Finally
+            cnDALRIVIK.Dispose()
+        End Try
 
         Return dt
     End Function
