@@ -41,7 +41,7 @@ Partial Class FrmUpdatePayName
     End Sub
 
     Protected Sub btnUpload_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnUpload.Click
-        Dim cnDALRIVIK As OleDbConnection
+        Dim cnExcel As OleDbConnection
         Dim strConstFullFile As String
         Dim strConstFolderName As String
         Dim strUpLoadSaveFolder As String  '上傳檔案存放之資料夾
@@ -144,14 +144,14 @@ Partial Class FrmUpdatePayName
                 ' If the ACE provider cannot open the file, the connection comes from GetFileCn
                 ' instead.
                 Try
-                    cnDALRIVIK = New OleDbConnection(objCNStr.ConnectionString)
-                    cnDALRIVIK.Open()
+                    cnExcel = New OleDbConnection(objCNStr.ConnectionString)
+                    cnExcel.Open()
                 Catch ex As Exception
-                    cnDALRIVIK = MyFileEngineFun.FileCnFun.GetFileCn(strFileName, strFilePath, EnumFun.FileExtensionType.DetectVersion, True)
+                    cnExcel = MyFileEngineFun.FileCnFun.GetFileCn(strFileName, strFilePath, EnumFun.FileExtensionType.DetectVersion, True)
                 End Try
 
                 '--將EXCEL所有頁簽匯入SQL--
-                strTempTableName3 = SqlBulkCopyDataV2(lbFilePath.Text, Nothing, Nothing, Nothing, strDefInitTableName, cnDALRIVIK, Nothing)
+                strTempTableName3 = SqlBulkCopyDataV2(lbFilePath.Text, Nothing, Nothing, Nothing, strDefInitTableName, cnExcel, Nothing)
                 '--將EXCEL所有頁簽匯入SQL End--
 
                 InsertDataFromTempData(strTempTableName3, Me.CBNoPostCode.Checked)
@@ -536,8 +536,8 @@ Partial Class FrmUpdatePayName
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function GetRawDataDT(Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing) As DataTable
-        Dim cnField As OleDbConnectionStringBuilder
-        Dim cnDALRIVIK As System.Data.OleDb.OleDbConnection
+        Dim objCNStr As OleDbConnectionStringBuilder
+        Dim cnExcel As System.Data.OleDb.OleDbConnection
         Dim strFileName As String
         Dim strFilePath As String
         Dim sqlRawData As String
@@ -548,16 +548,16 @@ Partial Class FrmUpdatePayName
         strFilePath = lbFilePath.Text.Split("\"c)(UBound(lbFilePath.Text.Split("\"c)))
         strFileName = Left(lbFilePath.Text, Len(lbFilePath.Text) - Len(strFilePath))
 
-        cnField = New OleDbConnectionStringBuilder()
-        cnField.DataSource = strFileName & strFilePath
-        cnField.Provider = "Microsoft.Ace.OLEDB.12.0"
-        cnField.Add("Extended Properties", "Excel 12.0; HDR=YES; IMEX=1")
-        cnDALRIVIK = New OleDbConnection(cnField.ConnectionString)
-        cnDALRIVIK.Open()
+        objCNStr = New OleDbConnectionStringBuilder()
+        objCNStr.DataSource = strFileName & strFilePath
+        objCNStr.Provider = "Microsoft.Ace.OLEDB.12.0"
+        objCNStr.Add("Extended Properties", "Excel 12.0; HDR=YES; IMEX=1")
+        cnExcel = New OleDbConnection(objCNStr.ConnectionString)
+        cnExcel.Open()
         Try
-            dt = MyDBTools.DBOLETool.GetDBTable(sqlRawData, Nothing, cnDALRIVIK)
+            dt = MyDBTools.DBOLETool.GetDBTable(sqlRawData, Nothing, cnExcel)
         Finally
-            cnDALRIVIK.Dispose()
+            cnExcel.Dispose()
         End Try
 
         Return dt
