@@ -42,15 +42,15 @@ Partial Class FrmUpdatePayName
 
     Protected Sub btnUpload_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnUpload.Click
         Dim cnExcel As OleDbConnection
-        Dim strConstFullFile As String
-        Dim strConstFolderName As String
+        Dim strClientFullFile As String
+        Dim strSaveFileName As String
         Dim strUpLoadSaveFolder As String  '上傳檔案存放之資料夾
         Dim strExtenName As String  '副檔名
         Dim fsFileSize As Double  '上傳檔案大小
         Dim strTempTableName As String
-        Dim strFilePath As String
         Dim strFileName As String
-        Dim strConstFileName As String
+        Dim strFolder As String
+        Dim strFileStem As String
         Dim strContentType As String
         Dim errmsg As String
         Dim dtExcel As DataTable
@@ -70,44 +70,44 @@ Partial Class FrmUpdatePayName
             Directory.CreateDirectory(strUpLoadSaveFolder)
         End If
 
-        strConstFullFile = fuFile.PostedFile.FileName
+        strClientFullFile = fuFile.PostedFile.FileName
         strContentType = fuFile.PostedFile.ContentType
         ' Size in KB rounded to two places, e.g. 2560 bytes gives 2.5.
         fsFileSize = Math.Round(((fuFile.PostedFile.ContentLength) / 1024), 2)
-        ' Splits the client path, e.g. "C:\a\b.xlsx": strFilePath = "b.xlsx", strFileName =
-        ' "C:\a\", strExtenName = "xlsx", strConstFileName = "b." (the dot stays).
-        strFilePath = strConstFullFile.Split("\"c)(UBound(strConstFullFile.Split("\"c)))
-        strFileName = Left(strConstFullFile, Len(strConstFullFile) - Len(strFilePath))
-        strExtenName = strFilePath.Split("."c)(UBound(strFilePath.Split("."c)))
-        strConstFileName = Left(strFilePath, Len(strFilePath) - Len(strExtenName))
+        ' Splits the client path, e.g. "C:\a\b.xlsx": strFileName = "b.xlsx", strFolder =
+        ' "C:\a\", strExtenName = "xlsx", strFileStem = "b." (the dot stays).
+        strFileName = strClientFullFile.Split("\"c)(UBound(strClientFullFile.Split("\"c)))
+        strFolder = Left(strClientFullFile, Len(strClientFullFile) - Len(strFileName))
+        strExtenName = strFileName.Split("."c)(UBound(strFileName.Split("."c)))
+        strFileStem = Left(strFileName, Len(strFileName) - Len(strExtenName))
         ' In VB an empty string equals Nothing. So both an empty upload and a name without a dot
         ' ("abc" gives extension "abc" and an empty stem) land here.
-        If strConstFileName = Nothing Then
+        If strFileStem = Nothing Then
             errmsg = "您尚未指定上傳檔案。"
             WebMsgBox.Show(errmsg)
         Else
-            errmsg = CheckFileExtension(strFilePath)
+            errmsg = CheckFileExtension(strFileName)
             If errmsg <> "OK" Then
                 WebMsgBox.Show(errmsg)
             Else
                 ' Today carries no time of day, so the HHmmss part is always 000000. The GUID is
                 ' what keeps two uploads on the same day from sharing a name.
-                strConstFolderName = Format(Today, "yyyyMMdd-HHmmss") & "-" & Guid.NewGuid().ToString() & "." & strExtenName
-                fuFile.PostedFile.SaveAs(strUpLoadSaveFolder & strConstFolderName)
+                strSaveFileName = Format(Today, "yyyyMMdd-HHmmss") & "-" & Guid.NewGuid().ToString() & "." & strExtenName
+                fuFile.PostedFile.SaveAs(strUpLoadSaveFolder & strSaveFileName)
 
-                lbFilePath.Text = strUpLoadSaveFolder & strConstFolderName
+                lbFilePath.Text = strUpLoadSaveFolder & strSaveFileName
                 ' Re-splits the saved path so folder and file name now point at the server copy,
                 ' not the client path.
-                strFilePath = lbFilePath.Text.Split("\"c)(UBound(lbFilePath.Text.Split("\"c)))
-                strFileName = Left(lbFilePath.Text, Len(lbFilePath.Text) - Len(strFilePath))
+                strFileName = lbFilePath.Text.Split("\"c)(UBound(lbFilePath.Text.Split("\"c)))
+                strFolder = Left(lbFilePath.Text, Len(lbFilePath.Text) - Len(strFileName))
 
                 '------------取得所有頁籤名稱------------
                 Dim dt As DataTable
 
                 Try
-                    dt = GetAllTableName(strFileName, strConstFolderName)
+                    dt = GetAllTableName(strFolder, strSaveFileName)
                 Catch ex As Exception
-                    MyWebTools.WebMsgBox.Show(strFileName & ";" & strConstFolderName & ";" & ex.Message)
+                    MyWebTools.WebMsgBox.Show(strFolder & ";" & strSaveFileName & ";" & ex.Message)
                 End Try
 
                 MyWebTools.DDLTools.BindData(ddl_WorkSheet, dt, Nothing, Nothing, False, False)
@@ -137,7 +137,7 @@ Partial Class FrmUpdatePayName
                 Dim objCNStr As OleDbConnectionStringBuilder
 
                 objCNStr = New OleDbConnectionStringBuilder()
-                objCNStr.DataSource = strFileName & strFilePath
+                objCNStr.DataSource = strFolder & strFileName
                 objCNStr.Provider = "Microsoft.Ace.OLEDB.12.0"
                 objCNStr.Add("Extended Properties", "Excel 12.0; HDR=YES; IMEX=1")
 
@@ -147,7 +147,7 @@ Partial Class FrmUpdatePayName
                     cnExcel = New OleDbConnection(objCNStr.ConnectionString)
                     cnExcel.Open()
                 Catch ex As Exception
-                    cnExcel = MyFileEngineFun.FileCnFun.GetFileCn(strFileName, strFilePath, EnumFun.FileExtensionType.DetectVersion, True)
+                    cnExcel = MyFileEngineFun.FileCnFun.GetFileCn(strFolder, strFileName, EnumFun.FileExtensionType.DetectVersion, True)
                 End Try
 
                 '--將EXCEL所有頁簽匯入SQL--
@@ -175,8 +175,8 @@ Partial Class FrmUpdatePayName
                                             , Optional ByVal parInitTempTableName As String = "ExcelData", Optional ByVal ExcelCn As OleDb.OleDbConnection = Nothing, Optional ByVal objSqlCn As SqlClient.SqlConnection = Nothing) As String
         Dim dbe As DbDataReader
         Dim strTempTable As String
-        Dim strFilePath As String
         Dim strFileName As String
+        Dim strFolder As String
         Dim strSelectTxt As String
         Dim EnumFileType As EnumFun.FileExtensionType
         Dim dtSheetName As DataTable
@@ -186,21 +186,21 @@ Partial Class FrmUpdatePayName
         Dim strFullFilePath As String = parFullFilePath
 
         '整理成可以直接用的檔案名稱
-        strFilePath = Split(strFullFilePath, "\")(UBound(Split(parFullFilePath, "\")))
-        strFileName = Left(parFullFilePath, Len(parFullFilePath) - Len(strFilePath))
+        strFileName = Split(strFullFilePath, "\")(UBound(Split(parFullFilePath, "\")))
+        strFolder = Left(parFullFilePath, Len(parFullFilePath) - Len(strFileName))
 
         '------------開啟檔案最基本的設定------------
         If ExcelCn Is Nothing Then
-            ExcelCn = MyFileEngineFun.FileCnFun.GetFileCn(strFileName, strFilePath, EnumFun.FileExtensionType.DetectVersion, True)
+            ExcelCn = MyFileEngineFun.FileCnFun.GetFileCn(strFolder, strFileName, EnumFun.FileExtensionType.DetectVersion, True)
         End If
 
-        strTargetTableName = strFilePath
-        EnumFileType = MyFileEngineFun.FileBaseFun.GetEnumFileExtensionType(strFilePath)
+        strTargetTableName = strFileName
+        EnumFileType = MyFileEngineFun.FileBaseFun.GetEnumFileExtensionType(strFileName)
 
         If EnumFileType = EnumFun.FileExtensionType.Csv Or EnumFileType = EnumFun.FileExtensionType.Txt Then
-            strTargetTableName = strFilePath
+            strTargetTableName = strFileName
         ElseIf EnumFileType = EnumFun.FileExtensionType.Xlsx Then
-            dtSheetName = MyFileEngineFun.FileBaseFun.GeAllTableName(ExcelCn, strFilePath, EnumFileType)
+            dtSheetName = MyFileEngineFun.FileBaseFun.GeAllTableName(ExcelCn, strFileName, EnumFileType)
             If dtSheetName.Rows.Count > 0 Then
                 ' Only the first sheet name returned is imported; the drop-down choice is not used
                 ' here.
@@ -507,21 +507,21 @@ Partial Class FrmUpdatePayName
     End Function
 
     ''' <summary>
-    ''' parFilePath must end with a separator, because the file name is appended to it directly.
+    ''' parFolder must end with a separator, because the file name is appended to it directly.
     ''' </summary>
-    Private Function GetAllTableName(ByVal parFilePath As String, ByVal parFullFileName As String) As DataTable
+    Private Function GetAllTableName(ByVal parFolder As String, ByVal parFileName As String) As DataTable
         Dim objCNStr As OleDbConnectionStringBuilder
         Dim objExcelFileCn As OleDbConnection
         Dim dt As DataTable
         objCNStr = New OleDbConnectionStringBuilder()
-        objCNStr.DataSource = parFilePath & parFullFileName
+        objCNStr.DataSource = parFolder & parFileName
         objCNStr.Provider = "Microsoft.Ace.OLEDB.12.0"
         objCNStr.Add("Extended Properties", "Excel 12.0; HDR=YES; IMEX=1")
 
         objExcelFileCn = New OleDbConnection(objCNStr.ConnectionString)
         objExcelFileCn.Open()
         Try
-            dt = MyFileEngineFun.FileBaseFun.GeAllTableName(objExcelFileCn, parFullFileName, MyFileEngineFun.FileBaseFun.GetEnumFileExtensionType(parFullFileName))
+            dt = MyFileEngineFun.FileBaseFun.GeAllTableName(objExcelFileCn, parFileName, MyFileEngineFun.FileBaseFun.GetEnumFileExtensionType(parFileName))
         Finally
             objExcelFileCn.Dispose()
         End Try
@@ -538,18 +538,18 @@ Partial Class FrmUpdatePayName
     Private Function GetRawDataDT(Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing) As DataTable
         Dim objCNStr As OleDbConnectionStringBuilder
         Dim cnExcel As System.Data.OleDb.OleDbConnection
+        Dim strFolder As String
         Dim strFileName As String
-        Dim strFilePath As String
         Dim sqlRawData As String
         Dim dt As DataTable
 
         sqlRawData = GetSelectSql(parSelectTxt, parWhereTxt, parOrderTxt)
 
-        strFilePath = lbFilePath.Text.Split("\"c)(UBound(lbFilePath.Text.Split("\"c)))
-        strFileName = Left(lbFilePath.Text, Len(lbFilePath.Text) - Len(strFilePath))
+        strFileName = lbFilePath.Text.Split("\"c)(UBound(lbFilePath.Text.Split("\"c)))
+        strFolder = Left(lbFilePath.Text, Len(lbFilePath.Text) - Len(strFileName))
 
         objCNStr = New OleDbConnectionStringBuilder()
-        objCNStr.DataSource = strFileName & strFilePath
+        objCNStr.DataSource = strFolder & strFileName
         objCNStr.Provider = "Microsoft.Ace.OLEDB.12.0"
         objCNStr.Add("Extended Properties", "Excel 12.0; HDR=YES; IMEX=1")
         cnExcel = New OleDbConnection(objCNStr.ConnectionString)
