@@ -29,7 +29,7 @@ Partial Class FrmUpdatePayName
     ''' GetTempTableNameByDateTime.
     ''' </summary>
     Dim strDefInitTableName As String = "ZExcelData"
-    Private Sub FrmActPayee_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+    Private Sub FrmUpdatePayName_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
         Me.CheckAuthentication = True
         Me.CheckSession = True
         Me.AddMetaNoCache = True
@@ -217,11 +217,11 @@ Partial Class FrmUpdatePayName
             '------------取得欄位資料最大長度------------
             strExecSql = GetFieldDataMaxLen(Mysheet, strTargetTableName, parSelectTxt, parWhereTxt, parOrderTxt)
             ' The aggregate query returns exactly one row holding each column's longest value, which
-            ' CreateExcelDataTmepTable reads as Rows(0).
+            ' CreateExcelDataTempTable reads as Rows(0).
             Mysheet = MyDBTools.DBOLETool.GetDBTable(strExecSql, Nothing, ExcelCn)
             '------------取得欄位資料最大長度End------------
 
-            strTempTable = CreateExcelDataTmepTable(Mysheet, parInitTempTableName)
+            strTempTable = CreateExcelDataTempTable(Mysheet, parInitTempTableName)
             strSelectTxt = GetSelectTxt(strTargetTableName, parSelectTxt, parWhereTxt, parOrderTxt)
             dbe = MyFileEngineFun.FileCnFun.GetFileDataReader(strSelectTxt, ExcelCn)
             If objSqlCn Is Nothing Then objSqlCn = MyDBTools.DBSQLTool.NewCn()
@@ -281,7 +281,7 @@ Partial Class FrmUpdatePayName
         Return strTmp1
     End Function
 
-    Private Shared Function CreateExcelDataTmepTable(ByVal parDT As DataTable, Optional ByVal parInitTableName As String = "ExcelData") As String
+    Private Shared Function CreateExcelDataTempTable(ByVal parDT As DataTable, Optional ByVal parInitTableName As String = "ExcelData") As String
         Dim intLen As Integer
         Dim strExec As New StringBuilder
         Dim strTableName As String
@@ -373,7 +373,7 @@ Partial Class FrmUpdatePayName
         End With
     End Sub
 
-    Private Sub InsertDataFromTempData(ByVal parTempTableName As String, ByVal parFilerNoPostCode As Boolean)
+    Private Sub InsertDataFromTempData(ByVal parTempTableName As String, ByVal parFilterNoPostCode As Boolean)
         Dim MyDBTask As DBBaseTool.ParameterCollection
         Dim strNow As String
         Dim strExec As New StringBuilder
@@ -416,7 +416,7 @@ Partial Class FrmUpdatePayName
             .AppendLine(" Where 1=1 ")
             ' When checked, rows with an empty bnkNo1 are skipped in both tables, so every payee
             ' kept also gets a bank row.
-            If parFilerNoPostCode = True Then
+            If parFilterNoPostCode = True Then
                 .AppendLine(" And IsNull(Z.bnkNo1,'') <>'' ")
             End If
             .AppendLine(";")
@@ -454,7 +454,7 @@ Partial Class FrmUpdatePayName
             ' paydBankName is NULL.
             .AppendLine("   LEFT JOIN codBankPostName B ON replace(B.bnksBankSubNo,'-','') =Replace(Z.bnkno1, '-','') ")
             .AppendLine(" Where 1=1 ")
-            If parFilerNoPostCode = True Then
+            If parFilterNoPostCode = True Then
                 .AppendLine(" And IsNull(Z.bnkNo1,'') <>'' ")
             End If
             .AppendLine(";")
