@@ -54,7 +54,7 @@ Partial Class FrmUpdatePayName
         Dim strContentType As String
         Dim errmsg As String
         Dim dtExcel As DataTable
-        Dim strTempTableName3 As String
+        Dim strExcelTableName As String
 
         ' Appending "" turns a missing setting into "", which selects the default UploadFiles
         ' folder.
@@ -124,7 +124,7 @@ Partial Class FrmUpdatePayName
 
                 strTempTableName = "ZEmpData"
 
-                strTempTableName3 = "ZExcelData"
+                strExcelTableName = "ZExcelData"
 
                 ' Errors from the drop are swallowed, so a table that does not exist does not stop
                 ' the import.
@@ -151,10 +151,10 @@ Partial Class FrmUpdatePayName
                 End Try
 
                 '--將EXCEL所有頁簽匯入SQL--
-                strTempTableName3 = SqlBulkCopyDataV2(lbFilePath.Text, Nothing, Nothing, Nothing, strDefInitTableName, cnExcel, Nothing)
+                strExcelTableName = SqlBulkCopyDataV2(lbFilePath.Text, Nothing, Nothing, Nothing, strDefInitTableName, cnExcel, Nothing)
                 '--將EXCEL所有頁簽匯入SQL End--
 
-                InsertDataFromTempData(strTempTableName3, Me.CBNoPostCode.Checked)
+                InsertDataFromTempData(strExcelTableName, Me.CBNoPostCode.Checked)
                 ' InsertDataFromTempData catches its own errors, so this runs even when the import
                 ' failed. It must follow the insert, since the insert first deletes all basPayName
                 ' rows.
@@ -173,7 +173,7 @@ Partial Class FrmUpdatePayName
     ''' </summary>
     Public Function SqlBulkCopyDataV2(ByVal parFullFilePath As String, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing _
                                             , Optional ByVal parInitTempTableName As String = "ExcelData", Optional ByVal ExcelCn As OleDb.OleDbConnection = Nothing, Optional ByVal objSqlCn As SqlClient.SqlConnection = Nothing) As String
-        Dim dbe As DbDataReader
+        Dim drExcel As DbDataReader
         Dim strTempTable As String
         Dim strFileName As String
         Dim strFolder As String
@@ -223,7 +223,7 @@ Partial Class FrmUpdatePayName
 
             strTempTable = CreateExcelDataTempTable(Mysheet, parInitTempTableName)
             strSelectTxt = GetSelectTxt(strTargetTableName, parSelectTxt, parWhereTxt, parOrderTxt)
-            dbe = MyFileEngineFun.FileCnFun.GetFileDataReader(strSelectTxt, ExcelCn)
+            drExcel = MyFileEngineFun.FileCnFun.GetFileDataReader(strSelectTxt, ExcelCn)
             If objSqlCn Is Nothing Then objSqlCn = MyDBTools.DBSQLTool.NewCn()
 
             objSqlCn.Open()
@@ -235,7 +235,7 @@ Partial Class FrmUpdatePayName
                 '---說明 若在資料檔中有欄位名稱則ColumnName會帶入欄位名稱----
                 sbc.ColumnMappings.Add(col.ColumnName, col.ColumnName)
             Next
-            sbc.WriteToServer(dbe)
+            sbc.WriteToServer(drExcel)
 
             Return strTempTable
         Catch ex As Exception
@@ -243,7 +243,7 @@ Partial Class FrmUpdatePayName
         Finally
             ' Runs on success and on error, so the reader and both connections are always
             ' released; an early error leaves the reader or the SQL connection unset.
-            If dbe IsNot Nothing Then dbe.Close()
+            If drExcel IsNot Nothing Then drExcel.Close()
             ExcelCn.Dispose()
             If objSqlCn IsNot Nothing Then objSqlCn.Dispose()
 
@@ -374,7 +374,7 @@ Partial Class FrmUpdatePayName
     End Sub
 
     Private Sub InsertDataFromTempData(ByVal parTempTableName As String, ByVal parFilterNoPostCode As Boolean)
-        Dim MyDBTask As DBBaseTool.ParameterCollection
+        Dim objParams As DBBaseTool.ParameterCollection
         Dim strNow As String
         Dim strExec As New StringBuilder
 
@@ -465,12 +465,12 @@ Partial Class FrmUpdatePayName
                 .AppendLine("Drop Table " & parTempTableName)
             End If
 
-            MyDBTask = New DBBaseTool.ParameterCollection
-            MyDBTask.Add(DBSQLTool.GetSqlParameter("@parDTime", strNow, SqlDbType.DateTime))
-            MyDBTask.Add(DBSQLTool.GetSqlParameter("@parLoginUserName", MySessionTools.SessionManager.Login_UserName, SqlDbType.NVarChar))
+            objParams = New DBBaseTool.ParameterCollection
+            objParams.Add(DBSQLTool.GetSqlParameter("@parDTime", strNow, SqlDbType.DateTime))
+            objParams.Add(DBSQLTool.GetSqlParameter("@parLoginUserName", MySessionTools.SessionManager.Login_UserName, SqlDbType.NVarChar))
 
             Try
-                MyDBTools.DBSQLTool.GetDBExec(.ToString, MyDBTask)
+                MyDBTools.DBSQLTool.GetDBExec(.ToString, objParams)
                 WebMsgBox.Show("匯入完成。")
             Catch ex As Exception
                 ' Errors from the drop are ignored so the original error message is the one shown.
@@ -488,22 +488,22 @@ Partial Class FrmUpdatePayName
     End Sub
 
     Private Function CheckFileExtension(ByVal parFileName As String) As String
-        Dim ExcelExt As String = ""
+        Dim strMsg As String = ""
         Dim strExtenName As String
 
         strExtenName = Trim(MyFileEngineFun.FileBaseFun.GetExtensionStr(parFileName))
 
         If Not (strExtenName = "xls" OrElse strExtenName = "xlsx") Then
-            ExcelExt = "上傳檔案類型不符。本單元只能上傳Excel檔案類型。"
+            strMsg = "上傳檔案類型不符。本單元只能上傳Excel檔案類型。"
         End If
 
         ' "OK" is the success value the caller compares against; any other return is the message
         ' to show.
-        If ExcelExt = "" Then
-            ExcelExt = "OK"
+        If strMsg = "" Then
+            strMsg = "OK"
         End If
 
-        Return ExcelExt
+        Return strMsg
     End Function
 
     ''' <summary>
