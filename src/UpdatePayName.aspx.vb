@@ -46,12 +46,10 @@ Partial Class FrmUpdatePayName
         Dim strSaveFileName As String
         Dim strUpLoadSaveFolder As String  '上傳檔案存放之資料夾
         Dim strExtenName As String  '副檔名
-        Dim fsFileSize As Double  '上傳檔案大小
         Dim strTempTableName As String
         Dim strFileName As String
         Dim strFolder As String
         Dim strFileStem As String
-        Dim strContentType As String
         Dim errmsg As String
         Dim dtExcel As DataTable
         Dim strExcelTableName As String
@@ -71,9 +69,6 @@ Partial Class FrmUpdatePayName
         End If
 
         strClientFullFile = fuFile.PostedFile.FileName
-        strContentType = fuFile.PostedFile.ContentType
-        ' Size in KB rounded to two places, e.g. 2560 bytes gives 2.5.
-        fsFileSize = Math.Round(((fuFile.PostedFile.ContentLength) / 1024), 2)
         ' Splits the client path, e.g. "C:\a\b.xlsx": strFileName = "b.xlsx", strFolder =
         ' "C:\a\", strExtenName = "xlsx", strFileStem = "b." (the dot stays).
         strFileName = strClientFullFile.Split("\"c)(UBound(strClientFullFile.Split("\"c)))
@@ -123,8 +118,6 @@ Partial Class FrmUpdatePayName
                 dtExcel = GetRawDataDT()
 
                 strTempTableName = "ZEmpData"
-
-                strExcelTableName = "ZExcelData"
 
                 ' Errors from the drop are swallowed, so a table that does not exist does not stop
                 ' the import.
@@ -183,10 +176,9 @@ Partial Class FrmUpdatePayName
         Dim strExecSql As String
         Dim Mysheet As DataTable
         Dim strTargetTableName As String
-        Dim strFullFilePath As String = parFullFilePath
 
         '整理成可以直接用的檔案名稱
-        strFileName = Split(strFullFilePath, "\")(UBound(Split(parFullFilePath, "\")))
+        strFileName = Split(parFullFilePath, "\")(UBound(Split(parFullFilePath, "\")))
         strFolder = Left(parFullFilePath, Len(parFullFilePath) - Len(strFileName))
 
         '------------開啟檔案最基本的設定------------
